@@ -116,7 +116,7 @@ Public Class EngineLight
 		With tArgs.CustomInArgs
 			' Tells the server which task class to create, as "type,assembly". The keys set here
 			' must match those read in EngineBC.Run.
-			.Item("__CLASS__") = "Telroro.Tests.Engine.EngineBC,ESTestsEngine"
+			.Item("__CLASS__") = "Telroro.Tests.Engine.EngineBC,GarraRio"
 			.Item("testCaseGID") = testCaseGID
 			.Item("heap") = heap
 			.Item("paramValues") = paramValues

@@ -1,0 +1,71 @@
+''' <summary>A store in a new temp folder, written through the BE DataSets, and the session that reads it.</summary>
+Friend Class TestStore
+    Public ReadOnly Session As New ESProxySession
+
+    Public Sub New()
+        Session.SessionCtx.DatabaseID = Path.Combine(Path.GetTempPath(), "engine-tests-" & Guid.NewGuid().ToString())
+    End Sub
+
+    ''' <summary>What the RecordAction steps run with this store's session did, in order.</summary>
+    Public ReadOnly Property Log As ConcurrentQueue(Of String)
+        Get
+            Return RecordAction.Logs.GetOrAdd(Session.SessionCtx.DatabaseID, Function(k) New ConcurrentQueue(Of String))
+        End Get
+    End Property
+
+    Public Sub Save(data As DataSet, gid As Guid)
+        Dim folder As String = Path.Combine(Session.SessionCtx.DatabaseID, data.DataSetName)
+        Directory.CreateDirectory(folder)
+        data.WriteXml(Path.Combine(folder, gid.ToString() & ".xml"))
+    End Sub
+
+    Public Function Action(executionClass As String) As Guid
+        Dim data As New BE.Actions
+        Dim gid As Guid = Guid.NewGuid()
+        data._Actions.Rows.Add(gid, "action", If(executionClass, CObj(DBNull.Value)))
+        Save(data, gid)
+        Return gid
+    End Function
+
+    ''' <summary>Stores a test case whose steps each run a RecordAction with the given Params, SeqNum in order.</summary>
+    Public Function TestCase(ParamArray params() As String) As Guid
+        Dim data As New BE.TestCases
+        Dim gid As Guid = Guid.NewGuid()
+        data._TestCases.Rows.Add(gid, "case")
+        For i As Integer = 0 To params.Length - 1
+            AddStep(data, gid, Nothing, i + 1, params(i))
+        Next
+        Save(data, gid)
+        Return gid
+    End Function
+
+    Public Function AddStep(data As BE.TestCases, testCaseGID As Guid, parentGID As Object, seqNum As Integer, params As String,
+                            Optional inactive As Boolean = False, Optional expectedException As Boolean = False) As Guid
+        Dim gid As Guid = Guid.NewGuid()
+        data.Actions.Rows.Add(gid, testCaseGID, If(parentGID, DBNull.Value), Action(GetType(RecordAction).AssemblyQualifiedName),
+                              seqNum, Nothing, params, inactive, expectedException)
+        Return gid
+    End Function
+End Class
+
+''' <summary>A stored action: logs its params as name=value joined by "," under its session's store; a param "fail" throws with its value.</summary>
+Public Class RecordAction
+    Implements ICommand
+
+    Friend Shared ReadOnly Logs As New ConcurrentDictionary(Of String, ConcurrentQueue(Of String))
+    Private ReadOnly session As ESSession
+    Private ReadOnly params As ICollection(Of Param)
+
+    Public Sub New(session As ESSession, heap As IDictionary(Of String, Object), params As ICollection(Of Param))
+        Me.session = session
+        Me.params = params
+    End Sub
+
+    Public Sub Execute() Implements ICommand.Execute
+        For Each p As Param In params
+            If p.ParamName = "fail" Then Throw New InvalidOperationException(p.ParamValue)
+        Next
+        Logs.GetOrAdd(session.SessionCtx.DatabaseID, Function(k) New ConcurrentQueue(Of String)).Enqueue(
+            String.Join(",", params.Select(Function(p) p.ParamName & "=" & p.ParamValue)))
+    End Sub
+End Class
