@@ -319,7 +319,7 @@ Public Class Engine
         tcRow = tc._TestCases.FindByGID(testCaseGID)
 
         Try
-            Dim actionView As New DataView(tc.Actions, String.Format("fTestCaseGID='{0}'", testCaseGID),
+            Dim actionView As New DataView(tc.Actions, String.Format("fTestCaseGID='{0}' AND fParentActionGID IS NULL", testCaseGID),
                                                  "SeqNum ASC", DataViewRowState.CurrentRows)
 
             NotifyObservers(New EngineMessage.PreExecuteTestCase(tcRow.GID))

@@ -39,6 +39,18 @@ Friend Class TestStore
         Return gid
     End Function
 
+    ''' <summary>Stores a list named "list" of these test cases, SeqNum in order.</summary>
+    Public Function List(executeInThreads As Boolean, ParamArray testCases() As Guid) As Guid
+        Dim data As New BE.Lists
+        Dim gid As Guid = Guid.NewGuid()
+        data._Lists.Rows.Add(gid, "list", executeInThreads)
+        For i As Integer = 0 To testCases.Length - 1
+            data.ListItems.Rows.Add(Guid.NewGuid(), gid, testCases(i), i + 1, False)
+        Next
+        Save(data, gid)
+        Return gid
+    End Function
+
     Public Function AddStep(data As BE.TestCases, testCaseGID As Guid, parentGID As Object, seqNum As Integer, params As String,
                             Optional inactive As Boolean = False, Optional expectedException As Boolean = False) As Guid
         Dim gid As Guid = Guid.NewGuid()
@@ -68,4 +80,40 @@ Public Class RecordAction
         Logs.GetOrAdd(session.SessionCtx.DatabaseID, Function(k) New ConcurrentQueue(Of String)).Enqueue(
             String.Join(",", params.Select(Function(p) p.ParamName & "=" & p.ParamValue)))
     End Sub
+End Class
+
+''' <summary>Records the headers of the messages it is sent and can answer them.</summary>
+Friend Class Recorder
+    Implements Observer.IObserver(Of IntegrationPatterns.MessagingSystems.IMessage(Of String, IDictionary(Of String, Object), Object))
+
+    Public ReadOnly Headers As New List(Of String)
+    Public OnMessage As Action(Of String)
+
+    Public Sub UpdateObserver(m As IntegrationPatterns.MessagingSystems.IMessage(Of String, IDictionary(Of String, Object), Object)) Implements Observer.IObserver(Of IntegrationPatterns.MessagingSystems.IMessage(Of String, IDictionary(Of String, Object), Object)).UpdateObserver
+        Headers.Add(m.GetHeader())
+        If OnMessage IsNot Nothing Then OnMessage(m.GetHeader())
+    End Sub
+End Class
+
+''' <summary>A control message with a header only.</summary>
+Friend Class ControlMessage
+    Implements IntegrationPatterns.MessagingSystems.IMessage(Of String, IDictionary(Of String, Object), Object)
+
+    Private ReadOnly header As String
+
+    Public Sub New(header As String)
+        Me.header = header
+    End Sub
+
+    Public Function GetHeader() As String Implements IntegrationPatterns.MessagingSystems.IMessage(Of String, IDictionary(Of String, Object), Object).GetHeader
+        Return header
+    End Function
+
+    Public Function GetBody() As IDictionary(Of String, Object) Implements IntegrationPatterns.MessagingSystems.IMessage(Of String, IDictionary(Of String, Object), Object).GetBody
+        Return Nothing
+    End Function
+
+    Public Function GetAttacments() As Object Implements IntegrationPatterns.MessagingSystems.IMessage(Of String, IDictionary(Of String, Object), Object).GetAttacments
+        Return Nothing
+    End Function
 End Class
