@@ -134,20 +134,6 @@ Public Class EngineTests
 
 #Region "Set"
 
-    ''' <summary>Stores a set of test cases given as (test case, SeqNum, inactive, value of $P).</summary>
-    Private Shared Function SaveSet(store As TestStore, executeInThreads As Boolean, ParamArray rows() As (TestCase As Guid, SeqNum As Integer, Inactive As Boolean, P As String)) As Guid
-        Dim data As New BE.Sets
-        Dim gid As Guid = Guid.NewGuid()
-        data._Sets.Rows.Add(gid, "set", executeInThreads)
-        For Each row In rows
-            Dim rowGID As Guid = Guid.NewGuid()
-            data.TestCases.Rows.Add(rowGID, gid, row.TestCase, row.SeqNum, row.Inactive)
-            data.ParamValues.Rows.Add(rowGID, "$p", row.P)
-        Next
-        store.Save(data, gid)
-        Return gid
-    End Function
-
     <Fact>
     Public Sub ExecuteSet_RunsActiveTestCasesInOrderWithTheirParamValues_AndStopsAtTheFirstFailure()
         Dim store As New TestStore
@@ -155,11 +141,11 @@ Public Class EngineTests
         Dim failing As Guid = store.TestCase("fail=boom")
         Dim engine As New Engine
 
-        engine.ExecuteSet(store.Session, SaveSet(store, False, (testCase, 3, False, "three"), (testCase, 1, False, "one"), (testCase, 2, True, "two")), Nothing)
+        engine.ExecuteSet(store.Session, store.SetOf(False, (testCase, 3, False, "three"), (testCase, 1, False, "one"), (testCase, 2, True, "two")), Nothing)
 
         Assert.Equal({"v=one", "v=three"}, store.Log)
 
-        Dim failingSet As Guid = SaveSet(store, False, (failing, 1, False, "x"), (testCase, 2, False, "after"))
+        Dim failingSet As Guid = store.SetOf(False, (failing, 1, False, "x"), (testCase, 2, False, "after"))
         Dim ex As Exception = Assert.Throws(Of ApplicationException)(Sub() engine.ExecuteSet(store.Session, failingSet, Nothing))
 
         Assert.Equal("Set (set) failed to run successfully.", ex.Message)
@@ -172,7 +158,7 @@ Public Class EngineTests
         Dim store As New TestStore
         Dim testCase As Guid = store.TestCase("v=$P")
         Dim failing As Guid = store.TestCase("fail=boom")
-        Dim setGID As Guid = SaveSet(store, True, (failing, 1, False, "x"), (testCase, 2, False, "a"), (testCase, 3, False, "b"))
+        Dim setGID As Guid = store.SetOf(True, (failing, 1, False, "x"), (testCase, 2, False, "a"), (testCase, 3, False, "b"))
 
         Dim ex As Exception = Assert.Throws(Of ApplicationException)(Sub() Call New Engine().ExecuteSet(store.Session, setGID, Nothing))
 

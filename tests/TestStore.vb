@@ -51,6 +51,20 @@ Friend Class TestStore
         Return gid
     End Function
 
+    ''' <summary>Stores a set named "set" of test cases, given as (test case, SeqNum, inactive, value of $P).</summary>
+    Public Function SetOf(executeInThreads As Boolean, ParamArray rows() As (TestCase As Guid, SeqNum As Integer, Inactive As Boolean, P As String)) As Guid
+        Dim data As New BE.Sets
+        Dim gid As Guid = Guid.NewGuid()
+        data._Sets.Rows.Add(gid, "set", executeInThreads)
+        For Each row In rows
+            Dim rowGID As Guid = Guid.NewGuid()
+            data.TestCases.Rows.Add(rowGID, gid, row.TestCase, row.SeqNum, row.Inactive)
+            data.ParamValues.Rows.Add(rowGID, "$p", row.P)
+        Next
+        Save(data, gid)
+        Return gid
+    End Function
+
     Public Function AddStep(data As BE.TestCases, testCaseGID As Guid, parentGID As Object, seqNum As Integer, params As String,
                             Optional inactive As Boolean = False, Optional expectedException As Boolean = False) As Guid
         Dim gid As Guid = Guid.NewGuid()

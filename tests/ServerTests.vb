@@ -1,0 +1,42 @@
+Public Class ServerTests
+
+    <Fact>
+    Public Sub EngineService_RunsTheCallOnTheServerThroughTheSession()
+        Dim store As New TestStore
+        Dim service As New EngineService
+        Dim testCase As Guid = store.TestCase("v=$P")
+        Dim listGID As Guid = store.List(False, store.TestCase("first=1"), store.TestCase("fail=boom"))
+
+        service.ExecuteSet(store.Session, store.SetOf(False, (testCase, 1, False, "a"), (testCase, 2, False, "b")), Nothing)
+        Dim ex As Exception = Assert.Throws(Of ApplicationException)(Sub() service.ExecuteList(store.Session, listGID, Nothing))
+
+        Assert.Equal({"v=a", "v=b", "first=1"}, store.Log)
+        Assert.Equal("List (list) failed to run successfully.", ex.Message)
+        Assert.Throws(Of InvalidCastException)(Sub() service.ExecuteTestCase(New ESSession, Guid.NewGuid(), Nothing, Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub EngineBC_ReturnsNothingForAnUnknownTaskID()
+        Dim inArgs As New ESTaskInArgs("Unknown", -1)
+        inArgs.CustomInArgs("__CLASS__") = "Telroro.Tests.Engine.EngineBC,GarraRio"
+
+        Assert.Null(New ESProxySession().Run(inArgs))
+    End Sub
+
+    ''' <summary>The only test of EngineLight: its light session, opened from the first caller's store, is shared by the process.</summary>
+    <Fact>
+    Public Sub EngineLight_SendsEachTestCaseToOneLightSession()
+        Dim store As New TestStore
+        Dim light As New EngineLight
+        Dim testCase As Guid = store.TestCase("v=$P")
+        Dim listGID As Guid = store.List(True, store.TestCase("fail=boom"), store.TestCase("second=1"))
+
+        light.ExecuteSet(store.Session, store.SetOf(False, (testCase, 1, False, "a"), (testCase, 2, False, "b")), Nothing)
+        Dim ex As Exception = Assert.Throws(Of ApplicationException)(Sub() light.ExecuteList(store.Session, listGID, Nothing))
+
+        Assert.Equal({"v=a", "v=b", "second=1"}, store.Log)
+        Assert.Equal("List (list) failed to run successfully.", ex.Message)
+        Assert.Equal("Test Case (case) failed to run successfully.", ex.InnerException.Message)
+    End Sub
+
+End Class
