@@ -9,7 +9,7 @@ Friend Class TestStore
     ''' <summary>What the RecordAction steps run with this store's session did, in order.</summary>
     Public ReadOnly Property Log As ConcurrentQueue(Of String)
         Get
-            Return RecordAction.Logs.GetOrAdd(Session.SessionCtx.DatabaseID, Function(k) New ConcurrentQueue(Of String))
+            Return RecordAction.LogOf(Session)
         End Get
     End Property
 
@@ -78,7 +78,7 @@ End Class
 Public Class RecordAction
     Implements ICommand
 
-    Friend Shared ReadOnly Logs As New ConcurrentDictionary(Of String, ConcurrentQueue(Of String))
+    Private Shared ReadOnly logs As New ConcurrentDictionary(Of String, ConcurrentQueue(Of String))
     Private ReadOnly session As ESSession
     Private ReadOnly params As ICollection(Of Param)
 
@@ -87,12 +87,16 @@ Public Class RecordAction
         Me.params = params
     End Sub
 
+    ''' <summary>The log of the runs whose session reads this store (its DatabaseID).</summary>
+    Friend Shared Function LogOf(session As ESSession) As ConcurrentQueue(Of String)
+        Return logs.GetOrAdd(session.SessionCtx.DatabaseID, Function(k) New ConcurrentQueue(Of String))
+    End Function
+
     Public Sub Execute() Implements ICommand.Execute
         For Each p As Param In params
             If p.ParamName = "fail" Then Throw New InvalidOperationException(p.ParamValue)
         Next
-        Logs.GetOrAdd(session.SessionCtx.DatabaseID, Function(k) New ConcurrentQueue(Of String)).Enqueue(
-            String.Join(",", params.Select(Function(p) p.ParamName & "=" & p.ParamValue)))
+        LogOf(session).Enqueue(String.Join(",", params.Select(Function(p) p.ParamName & "=" & p.ParamValue)))
     End Sub
 End Class
 
