@@ -475,7 +475,7 @@ Public Class Engine
 
         pars = actionRow.Params
         ' Escaped separators are hidden behind marker text before the split and restored
-        ' afterwards without their backslash.
+        ' afterwards without their backslash; an escaped "$" only after the "$" lookup.
         pars = pars.Replace("\;", "\" & GREEK_QUESTION_MARK_REPLACEMENT)
         pars = pars.Replace("\$", "\" & DOLLAR_REPLACEMENT)
 
@@ -483,14 +483,13 @@ Public Class Engine
 
         For Each pa As String In actionParams
             pa = pa.Replace("\" & GREEK_QUESTION_MARK_REPLACEMENT, ";")
-            pa = pa.Replace("\" & DOLLAR_REPLACEMENT, "$")
 
             ' The name is everything before the first "=" and is not trimmed. The value is
             ' everything after it with surrounding double quotes removed, so any further "="
             ' stays in the value. A segment without "=" makes Substring throw
             ' ArgumentOutOfRangeException; an empty Params or a trailing ";" produces such a
             ' segment.
-            paramName = pa.Substring(0, pa.IndexOf("="c))
+            paramName = pa.Substring(0, pa.IndexOf("="c)).Replace("\" & DOLLAR_REPLACEMENT, "$")
             paramValue = pa.Substring(pa.IndexOf("="c) + 1).Trim(""""c)
 
             match = False
@@ -510,7 +509,7 @@ Public Class Engine
                         End If
                     End If
 
-                    p.ParamValue = paramValue
+                    p.ParamValue = paramValue.Replace("\" & DOLLAR_REPLACEMENT, "$")
                     match = True
                     Exit For
                 End If
@@ -525,7 +524,7 @@ Public Class Engine
                     End If
                 End If
 
-                customParam = New Param(paramName, paramValue)
+                customParam = New Param(paramName, paramValue.Replace("\" & DOLLAR_REPLACEMENT, "$"))
                 listOfParams.Add(customParam)
             End If
         Next

@@ -41,12 +41,12 @@ Public Class EngineTests
     <Fact>
     Public Sub Params_QuotesEscapesRepeatedNamesAndDollarValues()
         Dim store As New TestStore
-        Dim gid As Guid = store.TestCase("q=""a=b"";s=x\;y;d=\$5;v=$P;m=$MISSING;n=1;N=$p")
+        Dim gid As Guid = store.TestCase("q=""a=b"";s=x\;y;d=\$P;v=$P;m=$MISSING;n=1;N=$p")
         Dim paramValues As New Dictionary(Of String, Object) From {{"$P", "val"}}
 
         Call New Engine().ExecuteTestCase(store.Session, gid, Nothing, paramValues)
 
-        Assert.Equal({"q=a=b,s=x;y,d=$5,v=val,m=$MISSING,n=val"}, store.Log)
+        Assert.Equal({"q=a=b,s=x;y,d=$P,v=val,m=$MISSING,n=val"}, store.Log)
     End Sub
 
     <Fact>
