@@ -52,18 +52,20 @@ Public Class Engine
         Private _session As ESSession
         Private _engine As IEngine.Engine
         Private _testCaseGID As Guid
+        Private _heap As IDictionary(Of String, Object)
         Private _paramValues As IDictionary(Of String, Object)
 
-        Public Sub New(ByVal session As ESSession, ByVal engine As IEngine.Engine, testCaseGID As Guid, paramValues As IDictionary(Of String, Object))
+        Public Sub New(ByVal session As ESSession, ByVal engine As IEngine.Engine, testCaseGID As Guid, heap As IDictionary(Of String, Object), paramValues As IDictionary(Of String, Object))
             _session = session
             _engine = engine
             _testCaseGID = testCaseGID
+            _heap = heap
             _paramValues = paramValues
         End Sub
 
         Protected Overrides Sub Execute()
             MyBase.Execute()
-            _engine.ExecuteTestCase(_session, _testCaseGID, Nothing, _paramValues)
+            _engine.ExecuteTestCase(_session, _testCaseGID, _heap, _paramValues)
         End Sub
 
     End Class
@@ -144,7 +146,7 @@ Public Class Engine
                     End If
 
                     Dim c As New DevPatterns.Command
-                    c.AddDecorator(New RunTestCaseDecorator(session, Me, listItemRow.fTestCaseGID, Nothing))
+                    c.AddDecorator(New RunTestCaseDecorator(session, Me, listItemRow.fTestCaseGID, heap, Nothing))
 
                     tc.AddCommand(c)
                 Next
@@ -167,7 +169,7 @@ Public Class Engine
 
                     Me.NotifyObservers(New EngineMessage.PreExecuteListItem(listItemRow.GID))
                     Try
-                        Me.ExecuteTestCase(session, listItemRow.fTestCaseGID, Nothing, Nothing)
+                        Me.ExecuteTestCase(session, listItemRow.fTestCaseGID, heap, Nothing)
                     Catch exStopped As IEngine.Exceptions.TestCaseExecutionStoppedException
                         Throw
                     Catch ex As Exception
@@ -238,7 +240,7 @@ Public Class Engine
                     Dim c As New DevPatterns.Command
                     ' Parameter values are built before queuing, so each parallel item gets
                     ' its own dictionary.
-                    c.AddDecorator(New RunTestCaseDecorator(session, Me, testCaseRow.fTestCaseGID, CreateParamValues(testCaseRow)))
+                    c.AddDecorator(New RunTestCaseDecorator(session, Me, testCaseRow.fTestCaseGID, heap, CreateParamValues(testCaseRow)))
 
                     tc.AddCommand(c)
                 Next
@@ -256,7 +258,7 @@ Public Class Engine
                         Continue For
                     End If
 
-                    Me.ExecuteTestCase(session, testCaseRow.fTestCaseGID, Nothing, CreateParamValues(testCaseRow))
+                    Me.ExecuteTestCase(session, testCaseRow.fTestCaseGID, heap, CreateParamValues(testCaseRow))
 
                 Next
 

@@ -72,7 +72,7 @@ Public Class EngineLight
 					End If
 					runTestCaseCommand = New Command()
 					' Parameter values are built from the row here, before any thread starts.
-					runTestCaseCommand.AddDecorator(New RunTestCaseDecorator(row.fTestCaseGID, Engine.CreateParamValues(row)))
+					runTestCaseCommand.AddDecorator(New RunTestCaseDecorator(row.fTestCaseGID, heap, Engine.CreateParamValues(row)))
 					threadedCommands.AddCommand(runTestCaseCommand)
 				Next
 
@@ -85,7 +85,7 @@ Public Class EngineLight
 					If row.IsInactiveNull = False AndAlso row.Inactive = True Then
 						Continue For
 					End If
-					ExecuteTestCase(row.fTestCaseGID, Nothing, Engine.CreateParamValues(row))
+					ExecuteTestCase(row.fTestCaseGID, heap, Engine.CreateParamValues(row))
 				Next
 			End If
 		Catch ex As Exception
@@ -153,7 +153,7 @@ Public Class EngineLight
 					End If
 					runTestCaseCommand = New Command()
 					' List items carry no parameter values, unlike set rows.
-					runTestCaseCommand.AddDecorator(New RunTestCaseDecorator(row.fTestCaseGID, Nothing))
+					runTestCaseCommand.AddDecorator(New RunTestCaseDecorator(row.fTestCaseGID, heap, Nothing))
 					threadedCommands.AddCommand(runTestCaseCommand)
 				Next
 
@@ -166,7 +166,7 @@ Public Class EngineLight
 					If row.IsInactiveNull = False AndAlso row.Inactive = True Then
 						Continue For
 					End If
-					ExecuteTestCase(row.fTestCaseGID, Nothing, Nothing)
+					ExecuteTestCase(row.fTestCaseGID, heap, Nothing)
 				Next
 			End If
 
@@ -187,11 +187,13 @@ Public Class EngineLight
 	Private Class RunTestCaseDecorator
 		Inherits CommandDecoratorBase
 		Private _testCaseGID As Guid
+		Private _heap As System.Collections.Generic.IDictionary(Of String, Object)
 		Private _paramValues As System.Collections.Generic.IDictionary(Of String, Object)
 
-		Public Sub New(testCaseGID As Guid, paramValues As System.Collections.Generic.IDictionary(Of String, Object))
+		Public Sub New(testCaseGID As Guid, heap As System.Collections.Generic.IDictionary(Of String, Object), paramValues As System.Collections.Generic.IDictionary(Of String, Object))
 			MyBase.New()
 			_testCaseGID = testCaseGID
+			_heap = heap
 			_paramValues = paramValues
 		End Sub
 
@@ -201,7 +203,7 @@ Public Class EngineLight
 		Protected Overrides Sub Execute()
 
 			MyBase.Execute()
-			EngineLight.ExecuteTestCase(_testCaseGID, Nothing, _paramValues)
+			EngineLight.ExecuteTestCase(_testCaseGID, _heap, _paramValues)
 
 			Return
 		End Sub

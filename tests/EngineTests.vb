@@ -99,7 +99,7 @@ Public Class EngineTests
         Assert.Contains("TESTCASE_EXECUTION_FAIL", recorder.Headers)
     End Sub
 
-    Private Class ContextForm
+    Friend Class ContextForm
         Implements Telroro.Framework.Windows.Shared.IExecuteCommand
 
         Public ReadOnly Commands As New List(Of String)
@@ -146,11 +146,13 @@ Public Class EngineTests
         Assert.Equal({"v=one", "v=three"}, store.Log)
 
         Dim failingSet As Guid = store.SetOf(False, (failing, 1, False, "x"), (testCase, 2, False, "after"))
-        Dim ex As Exception = Assert.Throws(Of ApplicationException)(Sub() engine.ExecuteSet(store.Session, failingSet, Nothing))
+        Dim form As New ContextForm
+        Dim ex As Exception = Assert.Throws(Of ApplicationException)(Sub() engine.ExecuteSet(store.Session, failingSet, New Dictionary(Of String, Object) From {{"contextForm", form}}))
 
         Assert.Equal("Set (set) failed to run successfully.", ex.Message)
         Assert.Equal("Test Case (case) failed to run successfully.", ex.InnerException.Message)
         Assert.Equal({"v=one", "v=three"}, store.Log)
+        Assert.Equal({"CLOSEFORM"}, form.Commands)
     End Sub
 
     <Fact>
@@ -160,11 +162,13 @@ Public Class EngineTests
         Dim failing As Guid = store.TestCase("fail=boom")
         Dim setGID As Guid = store.SetOf(True, (failing, 1, False, "x"), (testCase, 2, False, "a"), (testCase, 3, False, "b"))
 
-        Dim ex As Exception = Assert.Throws(Of ApplicationException)(Sub() Call New Engine().ExecuteSet(store.Session, setGID, Nothing))
+        Dim form As New ContextForm
+        Dim ex As Exception = Assert.Throws(Of ApplicationException)(Sub() Call New Engine().ExecuteSet(store.Session, setGID, New Dictionary(Of String, Object) From {{"contextForm", form}}))
 
         Assert.Equal("Set (set) failed to run successfully.", ex.Message)
         Assert.Equal("Test Case (case) failed to run successfully.", ex.InnerException.Message)
         Assert.Equal({"v=a", "v=b"}, store.Log.OrderBy(Function(s) s))
+        Assert.Equal({"CLOSEFORM"}, form.Commands)
     End Sub
 
 #End Region
@@ -179,11 +183,13 @@ Public Class EngineTests
         Dim recorder As New Recorder
         engine.AttachObserver(recorder)
 
-        Dim ex As Exception = Assert.Throws(Of ApplicationException)(Sub() engine.ExecuteList(store.Session, listGID, Nothing))
+        Dim form As New ContextForm
+        Dim ex As Exception = Assert.Throws(Of ApplicationException)(Sub() engine.ExecuteList(store.Session, listGID, New Dictionary(Of String, Object) From {{"contextForm", form}}))
 
         Assert.Equal("List (list) failed to run successfully.", ex.Message)
         Assert.Equal("Test Case (case) failed to run successfully.", ex.InnerException.Message)
         Assert.Equal({"first=1"}, store.Log)
+        Assert.Equal({"CLOSEFORM"}, form.Commands)
         Assert.Equal({"PRE_EXECUTE_LIST", "PRE_EXECUTE_LISTITEM", "POST_EXECUTE_LISTITEM", "PRE_EXECUTE_LISTITEM", "PRE_FAIL_LISTITEM"},
                      recorder.Headers.Where(Function(h) h.Contains("LIST")))
     End Sub
@@ -211,11 +217,13 @@ Public Class EngineTests
         Dim store As New TestStore
         Dim listGID As Guid = store.List(True, store.TestCase("fail=boom"), store.TestCase("second=1"))
 
-        Dim ex As Exception = Assert.Throws(Of ApplicationException)(Sub() Call New Engine().ExecuteList(store.Session, listGID, Nothing))
+        Dim form As New ContextForm
+        Dim ex As Exception = Assert.Throws(Of ApplicationException)(Sub() Call New Engine().ExecuteList(store.Session, listGID, New Dictionary(Of String, Object) From {{"contextForm", form}}))
 
         Assert.Equal("List (list) failed to run successfully.", ex.Message)
         Assert.Equal("Test Case (case) failed to run successfully.", ex.InnerException.Message)
         Assert.Equal({"second=1"}, store.Log)
+        Assert.Equal({"CLOSEFORM"}, form.Commands)
     End Sub
 
 #End Region

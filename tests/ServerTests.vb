@@ -29,14 +29,20 @@ Public Class ServerTests
         Dim store As New TestStore
         Dim light As New EngineLight
         Dim testCase As Guid = store.TestCase("v=$P")
-        Dim listGID As Guid = store.List(True, store.TestCase("fail=boom"), store.TestCase("second=1"))
+        Dim failing As Guid = store.TestCase("fail=boom")
+        Dim listGID As Guid = store.List(True, failing, store.TestCase("second=1"))
+        Dim form As New EngineTests.ContextForm
+        Dim heap As New Dictionary(Of String, Object) From {{"contextForm", form}}
 
         light.ExecuteSet(store.Session, store.SetOf(False, (testCase, 1, False, "a"), (testCase, 2, False, "b")), Nothing)
-        Dim ex As Exception = Assert.Throws(Of ApplicationException)(Sub() light.ExecuteList(store.Session, listGID, Nothing))
+        Dim ex As Exception = Assert.Throws(Of ApplicationException)(Sub() light.ExecuteList(store.Session, listGID, heap))
+        Assert.Throws(Of ApplicationException)(Sub() light.ExecuteSet(store.Session, store.SetOf(False, (failing, 1, False, "x")), heap))
+        Assert.Throws(Of ApplicationException)(Sub() light.ExecuteList(store.Session, store.List(False, failing), heap))
 
         Assert.Equal({"v=a", "v=b", "second=1"}, store.Log)
         Assert.Equal("List (list) failed to run successfully.", ex.Message)
         Assert.Equal("Test Case (case) failed to run successfully.", ex.InnerException.Message)
+        Assert.Equal({"CLOSEFORM", "CLOSEFORM", "CLOSEFORM"}, form.Commands)
     End Sub
 
 End Class
