@@ -18,10 +18,14 @@ Public Class Engine
     Implements IObserver(Of IMessage(Of String, IDictionary(Of String, Object), Object))
 
     ''' <summary>
-    ''' Reset at the start of every ExecuteTestCase and set by a STOP_TESTCASE_EXECUTION
-    ''' message.
+    ''' Reset when an ExecuteTestCase starts while no other runs on this instance, and set by a
+    ''' STOP_TESTCASE_EXECUTION message.
     ''' </summary>
     Private testCaseExecutionStoppedFlag As Boolean = False
+    ''' <summary>
+    ''' How many ExecuteTestCase calls are running on this instance, parallel ones included.
+    ''' </summary>
+    Private runningTestCases As Integer = 0
     ''' <summary>
     ''' Reset to False at the start of every ExecuteList, so a list stops on its first failed
     ''' item unless told otherwise during the run.
@@ -309,9 +313,6 @@ Public Class Engine
     ''' </summary>
     Public Sub ExecuteTestCase(ByVal session As ESSession, ByVal testCaseGID As System.Guid, ByVal heap As System.Collections.Generic.IDictionary(Of String, Object),
                                paramValues As IDictionary(Of String, Object)) Implements IEngine.Engine.ExecuteTestCase
-        ' Cleared here, so a stop that arrives before this call has no effect on this run.
-        testCaseExecutionStoppedFlag = False
-
         If heap Is Nothing Then
             heap = New Dictionary(Of String, Object)
         End If
@@ -321,6 +322,9 @@ Public Class Engine
         tcRow = tc._TestCases.FindByGID(testCaseGID)
 
         Try
+            ' Cleared only when no other test case runs on this instance, so a stop that arrives
+            ' before this call has no effect on this run, and one for running test cases is kept.
+            If System.Threading.Interlocked.Increment(runningTestCases) = 1 Then testCaseExecutionStoppedFlag = False
             Dim actionView As New DataView(tc.Actions, String.Format("fTestCaseGID='{0}' AND fParentActionGID IS NULL", testCaseGID),
                                                  "SeqNum ASC", DataViewRowState.CurrentRows)
 
@@ -357,6 +361,8 @@ Public Class Engine
             ' Step errors arrive here already wrapped, so a failure nests as test case, then
             ' step, then the original exception.
             Throw New ApplicationException(exMessage, ex)
+        Finally
+            System.Threading.Interlocked.Decrement(runningTestCases)
         End Try
 
     End Sub

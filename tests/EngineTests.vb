@@ -264,6 +264,28 @@ Public Class EngineTests
         Assert.Equal({"PRE_EXECUTE_ACTION", "POST_EXECUTE_ACTION", "TESTCASE_EXECUTION_STOPPED"}, recorder.Headers.Skip(3))
     End Sub
 
+    ''' <summary>As in a set or list run in threads: a test case that starts on the same engine after a stop leaves it in force.</summary>
+    <Fact>
+    Public Sub StopWhileTestCasesRunInParallel_IsKeptWhenAnotherTestCaseStarts()
+        Dim store As New TestStore
+        Dim first As Guid = store.TestCase("a=1", "b=2")
+        Dim second As Guid = store.TestCase("c=1")
+        Dim engine As New Engine
+        Dim recorder As New Recorder
+        Dim stopSent As Boolean = False
+        recorder.OnMessage = Sub(header)
+                                 If header <> "PRE_EXECUTE_ACTION" OrElse stopSent Then Return
+                                 stopSent = True
+                                 engine.UpdateObserver(New ControlMessage("STOP_TESTCASE_EXECUTION"))
+                                 Task.Run(Sub() Record.Exception(Sub() engine.ExecuteTestCase(store.Session, second, Nothing, Nothing))).Wait()
+                             End Sub
+        engine.AttachObserver(recorder)
+
+        Assert.Throws(Of IEngine.Exceptions.TestCaseExecutionStoppedException)(Sub() engine.ExecuteTestCase(store.Session, first, Nothing, Nothing))
+
+        Assert.Equal({"c=1", "a=1"}, store.Log)
+    End Sub
+
 #End Region
 
 End Class
