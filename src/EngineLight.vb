@@ -21,20 +21,23 @@ Public Class EngineLight
 
 	''' <summary>
 	''' Runs only while sessionID is empty, so the credentials of later sessions are never used.
+	''' Locked, so concurrent first calls open one session.
 	''' </summary>
 	Private Sub InitSessionID(session As ESSession)
-		If sessionID = String.Empty Then
-			sessionID = ESLightSession.GetSessionID(ESProxySession.ServerID, _
-														session.SessionCtx.DatabaseID, _
-														session.SessionCtx.CompanyID, _
-														session.SessionCtx.BranchID, _
-														session.SessionCtx.UserID, _
-														session.SessionCtx.Passwd, _
-														Date.Now, _
-														session.SessionCtx.Language, _
-														ESLightSession.RemoteSessionType.SingletonServerProxy, _
-														String.Format("{0}/ESServerSingleton.rem", ESProxySession.ServerURL))
-		End If
+		SyncLock GetType(EngineLight)
+			If sessionID = String.Empty Then
+				sessionID = ESLightSession.GetSessionID(ESProxySession.ServerID, _
+															session.SessionCtx.DatabaseID, _
+															session.SessionCtx.CompanyID, _
+															session.SessionCtx.BranchID, _
+															session.SessionCtx.UserID, _
+															session.SessionCtx.Passwd, _
+															Date.Now, _
+															session.SessionCtx.Language, _
+															ESLightSession.RemoteSessionType.SingletonServerProxy, _
+															String.Format("{0}/ESServerSingleton.rem", ESProxySession.ServerURL))
+			End If
+		End SyncLock
 	End Sub
 
 #End Region
