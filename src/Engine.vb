@@ -35,7 +35,7 @@ Public Class Engine
     ''' Marker text that stands in for an escaped "\;" while Params is split on ";". It must
     ''' never occur in real parameter text.
     ''' </summary>
-    Private Const GREEK_QUESTION_MARK_REPLACEMENT As String = "{36BF7029-A75D-488D-BBDE-04CCFF15C3F6}"
+    Private Const SEMICOLON_REPLACEMENT As String = "{36BF7029-A75D-488D-BBDE-04CCFF15C3F6}"
     ''' <summary>
     ''' Marker text that stands in for an escaped "\$" in Params.
     ''' </summary>
@@ -484,13 +484,13 @@ Public Class Engine
         pars = actionRow.Params
         ' Escaped separators are hidden behind marker text before the split and restored
         ' afterwards without their backslash; an escaped "$" only after the "$" lookup.
-        pars = pars.Replace("\;", "\" & GREEK_QUESTION_MARK_REPLACEMENT)
+        pars = pars.Replace("\;", "\" & SEMICOLON_REPLACEMENT)
         pars = pars.Replace("\$", "\" & DOLLAR_REPLACEMENT)
 
         Dim actionParams() As String = pars.Split(";"c)
 
         For Each pa As String In actionParams
-            pa = pa.Replace("\" & GREEK_QUESTION_MARK_REPLACEMENT, ";")
+            pa = pa.Replace("\" & SEMICOLON_REPLACEMENT, ";")
 
             ' The name is everything before the first "=" and is not trimmed. The value is
             ' everything after it with surrounding double quotes removed, so any further "="
