@@ -124,7 +124,7 @@ Public Class EngineLight
 			.Item("heap") = heap
 			.Item("paramValues") = paramValues
 		End With
-		Dim res As ESTaskResults = ESLightSession.Execute(EngineLight.sessionID, tArgs)
+		ESLightSession.Execute(EngineLight.sessionID, tArgs)
 	End Sub
 
 	Public Sub ExecuteList(session As ESSession, listGID As Guid, heap As System.Collections.Generic.IDictionary(Of String, Object)) Implements IEngine.Engine.ExecuteList
@@ -207,8 +207,6 @@ Public Class EngineLight
 
 			MyBase.Execute()
 			EngineLight.ExecuteTestCase(_testCaseGID, _heap, _paramValues)
-
-			Return
 		End Sub
 	End Class
 #End Region

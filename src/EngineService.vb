@@ -10,7 +10,6 @@ Public Class EngineService
 
     Public Sub ExecuteSet(ByVal session As ESSession, ByVal setGID As Guid, ByVal heap As IDictionary(Of String, Object)) Implements IEngine.Engine.ExecuteSet
         Dim inArgs As New ESTaskInArgs("ExecuteSet", -1)
-        Dim results As ESTaskResults
 
         With inArgs.CustomInArgs
             .Item("__CLASS__") = "Telroro.Tests.Engine.EngineBC,GarraRio"
@@ -19,13 +18,12 @@ Public Class EngineService
         End With
 
         ' The session must implement IESTask; otherwise CType throws InvalidCastException.
-        results = CType(session, IESTask).Run(inArgs)
+        CType(session, IESTask).Run(inArgs)
     End Sub
 
     Public Sub ExecuteTestCase(ByVal session As ESSession, ByVal testCaseGID As Guid, ByVal heap As IDictionary(Of String, Object),
                                paramValues As IDictionary(Of String, Object)) Implements IEngine.Engine.ExecuteTestCase
         Dim inArgs As New ESTaskInArgs("ExecuteTestCase", -1)
-        Dim results As ESTaskResults
 
         With inArgs.CustomInArgs
             .Item("__CLASS__") = "Telroro.Tests.Engine.EngineBC,GarraRio"
@@ -34,12 +32,11 @@ Public Class EngineService
             .Item("paramValues") = paramValues
         End With
 
-        results = CType(session, IESTask).Run(inArgs)
+        CType(session, IESTask).Run(inArgs)
     End Sub
 
     Public Sub ExecuteList(ByVal session As ESSession, ByVal listGID As Guid, ByVal heap As IDictionary(Of String, Object)) Implements IEngine.Engine.ExecuteList
         Dim inArgs As New ESTaskInArgs("ExecuteList", -1)
-        Dim results As ESTaskResults
 
         With inArgs.CustomInArgs
             .Item("__CLASS__") = "Telroro.Tests.Engine.EngineBC,GarraRio"
@@ -47,7 +44,7 @@ Public Class EngineService
             .Item("heap") = heap
         End With
 
-        results = CType(session, IESTask).Run(inArgs)
+        CType(session, IESTask).Run(inArgs)
     End Sub
 
 End Class
