@@ -95,13 +95,13 @@ Public Class EngineLight
 			' Any failure, threaded or sequential, is rethrown with the set's name, or its GID
 			' when it has no name, and the original exception as the inner exception.
 			Dim msg As String = "Set ({0}) failed to run successfully."
-			Dim id As String = String.Empty
+			Dim exMessage As String = String.Empty
 			If setRow.IsNameNull = False Then
-				id = String.Format(msg, setRow.Name)
+				exMessage = String.Format(msg, setRow.Name)
 			Else
-				id = String.Format(msg, setRow.GID)
+				exMessage = String.Format(msg, setRow.GID)
 			End If
-			Throw New ApplicationException(id, ex)
+			Throw New ApplicationException(exMessage, ex)
 		End Try
 	End Sub
 
@@ -175,13 +175,13 @@ Public Class EngineLight
 
 		Catch ex As Exception
 			Dim msg As String = "List ({0}) failed to run successfully."
-			Dim id As String = String.Empty
+			Dim exMessage As String = String.Empty
 			If listRow.IsNameNull = False Then
-				id = String.Format(msg, listRow.Name)
+				exMessage = String.Format(msg, listRow.Name)
 			Else
-				id = String.Format(msg, listRow.GID)
+				exMessage = String.Format(msg, listRow.GID)
 			End If
-			Throw New ApplicationException(id, ex)
+			Throw New ApplicationException(exMessage, ex)
 		End Try
 	End Sub
 #End Region
